@@ -4,7 +4,7 @@ Imports MQTTnet.Protocol
 Imports System.Threading
 Imports IntraSell_DLL
 
-Module MQTT
+Public Module MQTT
     Public MQTT_BROKER_ADDRESS As String = "www.mqtt-broker.example"
 
     Public Async Function CreateClient(appName As String, mandant As String, topic As String) As Task(Of IMqttClient)
