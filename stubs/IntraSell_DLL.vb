@@ -3,7 +3,7 @@
 Namespace IntraSell_DLL
     Public Module ModuleLog
         Private ReadOnly _lock As New Object
-        Private ReadOnly _logFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "IntraSell.log")
+        Private ReadOnly _logFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "ModuleLog.log")
 
         Public Sub WriteLog(text As String)
             SyncLock _lock
