@@ -8,6 +8,7 @@ Public Module MQTT
     Public MQTT_BROKER_ADDRESS As String = "www.mqtt-broker.example"
 
     Public Async Function CreateClient(appName As String, mandant As String, topic As String) As Task(Of IMqttClient)
+        Dim client As IMqttClient = Nothing
         Try
             ModuleLog.WriteLog("MQTT CreateClient " & MQTT_BROKER_ADDRESS & ", Topic " & topic)
             If IsNothing(appName) Then Return Nothing
@@ -15,7 +16,7 @@ Public Module MQTT
             If IsNothing(topic) Then Return Nothing
 
             Dim factory As MqttFactory = New MqttFactory()
-            Dim client As IMqttClient = factory.CreateMqttClient()
+            client = factory.CreateMqttClient()
             Dim strClientId As String = appName & "_" & mandant & "_" & Guid.NewGuid.ToString
             Dim options As MqttClientOptions = New MqttClientOptionsBuilder().WithTcpServer(MQTT_BROKER_ADDRESS).WithClientId(strClientId).Build()
 
@@ -31,6 +32,7 @@ Public Module MQTT
         Catch ex As Exception
             Debug.WriteLine("Error in CreateClient " & ex.ToString)
             ModuleLog.WriteLog(ex)
+            If Not client Is Nothing Then client.Dispose()
         End Try
         Return Nothing
     End Function

@@ -10,6 +10,7 @@ Partial Class ucMqttSubscriber
                 If client.IsConnected Then
                     client.DisconnectAsync()
                 End If
+                client.Dispose()
             End If
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()

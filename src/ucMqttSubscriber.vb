@@ -54,6 +54,10 @@ Public Class ucMqttSubscriber
     End Sub
     Public Sub StatusZeigen()
         Try
+            If Me.InvokeRequired Then
+                Me.BeginInvoke(New MethodInvoker(AddressOf StatusZeigen))
+                Return
+            End If
             If client Is Nothing Then
                 LabelConnected.BackColor = Color.Gray
             Else
@@ -129,11 +133,11 @@ Public Class ucMqttSubscriber
         End Try
     End Sub
 
-    Public Sub SendMessage(topic As String, message As String)
+    Public Async Sub SendMessage(topic As String, message As String)
         Try
             If Not client Is Nothing Then
                 Dim mqttMessage As MQTTnet.MqttApplicationMessage = New MQTTnet.MqttApplicationMessageBuilder().WithTopic(topic).WithPayload(message).Build
-                client.PublishAsync(mqttMessage, CancellationToken.None)
+                Await client.PublishAsync(mqttMessage, CancellationToken.None)
             End If
         Catch ex As System.Exception
             ModuleMessages.HandleAppError(ex)
@@ -147,6 +151,7 @@ Public Class ucMqttSubscriber
             ModuleLog.WriteLog("MQTT Connect mandant " & _Mandant)
             ModuleLog.WriteLog("MQTT Connect topic " & _Topic)
             Dim assname As String = System.Reflection.Assembly.GetExecutingAssembly.GetName().Name
+            If Not client Is Nothing Then client.Dispose()
             client = Await MQTT.CreateClient(_AppName, _Mandant, _Topic)
             If Not client Is Nothing Then
                 AddHandler client.ApplicationMessageReceivedAsync, AddressOf GotNewCommand

@@ -47,6 +47,7 @@ End Namespace
 
 Namespace MQTTnet.Client
     Public Interface IMqttClient
+        Inherits IDisposable
         ReadOnly Property IsConnected As Boolean
         Event ApplicationMessageReceivedAsync(e As MqttApplicationMessageReceivedEventArgs)
         Function ConnectAsync(options As MqttClientOptions, cancellationToken As CancellationToken) As Task
@@ -142,6 +143,10 @@ Namespace MQTTnet.Client
             _tcp.Close()
             Return Task.CompletedTask
         End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            _tcp?.Close()
+        End Sub
 
         Private Sub Receive()
             Try

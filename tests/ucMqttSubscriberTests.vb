@@ -10,9 +10,12 @@ Public Class ucMqttSubscriberTests
     Private ReadOnly _form As New Form
     Private ReadOnly _subscriber As New ucMqttSubscriber
     Private ReadOnly _topic As String = "tests/" & Guid.NewGuid.ToString
+    Private _indicator As Color
 
     Public Sub New()
         MQTT.MQTT_BROKER_ADDRESS = "localhost"
+        ' The indicator as shown: a change made off the UI thread does not count.
+        AddHandler _subscriber.Controls("LabelConnected").BackColorChanged, Sub(label, e) If Not label.InvokeRequired Then _indicator = label.BackColor
         _form.Controls.Add(_subscriber)
         _form.Show()
     End Sub
@@ -32,7 +35,7 @@ Public Class ucMqttSubscriberTests
     End Function
 
     Private Function Indicator() As Color
-        Return _subscriber.Controls("LabelConnected").BackColor
+        Return _indicator
     End Function
 
     Private Function ConnectPeer() As IMqttClient
