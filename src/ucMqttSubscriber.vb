@@ -150,7 +150,6 @@ Public Class ucMqttSubscriber
         Try
             ModuleLog.WriteLog("MQTT Connect mandant " & _Mandant)
             ModuleLog.WriteLog("MQTT Connect topic " & _Topic)
-            Dim assname As String = System.Reflection.Assembly.GetExecutingAssembly.GetName().Name
             If Not client Is Nothing Then client.Dispose()
             client = Await MQTT.CreateClient(_AppName, _Mandant, _Topic)
             If Not client Is Nothing Then
