@@ -121,10 +121,10 @@ Public Class ucMqttSubscriber
             If Not _Mandant Is Nothing Then
                 If Not _Topic Is Nothing Then
                     If Not _AppName Is Nothing Then
-                        Dim ret As New Thread(Sub()
-                                                  Me.CheckConnection()
-                                              End Sub)
-                        ret.Start()
+                        Dim thread As New Thread(Sub()
+                                                     Me.CheckConnection()
+                                                 End Sub)
+                        thread.Start()
                     End If
                 End If
             End If
