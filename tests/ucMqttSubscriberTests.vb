@@ -34,10 +34,6 @@ Public Class ucMqttSubscriberTests
         Return condition()
     End Function
 
-    Private Function Indicator() As Color
-        Return _indicator
-    End Function
-
     Private Function ConnectPeer() As IMqttClient
         Dim peer As IMqttClient = Task.Run(Function() MQTT.CreateClient("tests", "peer", _topic)).Result
         Assert.NotNull(peer)
@@ -47,7 +43,7 @@ Public Class ucMqttSubscriberTests
     <Fact>
     Public Sub Konfiguriere_Connects()
         _subscriber.Konfiguriere("tests", "1", _topic)
-        Assert.True(WaitFor(Function() Indicator() = Color.LightGreen))
+        Assert.True(WaitFor(Function() _indicator = Color.LightGreen))
         Assert.True(_subscriber.Status())
     End Sub
 
@@ -56,7 +52,7 @@ Public Class ucMqttSubscriberTests
         Dim received As String = Nothing
         AddHandler _subscriber.NewCommandDetected, Sub(topic, command) received = topic & " " & command
         _subscriber.Konfiguriere("tests", "1", _topic)
-        Assert.True(WaitFor(Function() Indicator() = Color.LightGreen))
+        Assert.True(WaitFor(Function() _indicator = Color.LightGreen))
 
         ConnectPeer().PublishAsync(New MqttApplicationMessageBuilder().WithTopic(_topic).WithPayload("hello").Build(), CancellationToken.None)
         Assert.True(WaitFor(Function() received IsNot Nothing))
@@ -83,11 +79,11 @@ Public Class ucMqttSubscriberTests
         _subscriber.Konfiguriere("tests", "1", _topic)
         WaitFor(Function() False, 2)
         Assert.False(_subscriber.Status())
-        Assert.NotEqual(Color.LightGreen, Indicator())
+        Assert.NotEqual(Color.LightGreen, _indicator)
 
         MQTT.MQTT_BROKER_ADDRESS = "localhost"
         _subscriber.CheckConnection()
-        Assert.True(WaitFor(Function() Indicator() = Color.LightGreen))
+        Assert.True(WaitFor(Function() _indicator = Color.LightGreen))
     End Sub
 
     <Fact>
